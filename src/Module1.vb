@@ -39,6 +39,7 @@ Module Module1
             Else
                 retkey2.DeleteValue("EvdaDor", False)
             End If
+            retkey2.Close()
             retKey.Close()
         Catch ex As Exception
         End Try
