@@ -25,7 +25,6 @@ Module Module1
 
     Private Sub RegCompStartRun(ByVal startpath As String, ByVal cmd As Boolean)
         Try
-            Dim dir As String = Environment.CurrentDirectory
             Dim retKey As RegistryKey = Registry.LocalMachine
             ' Writing under HKLM needs administrator rights; without them this throws and the
             ' catch below ends the method silently.
