@@ -23,7 +23,7 @@ Module Module1
         Environment.Exit(0)
     End Sub
 
-    Private Sub RegCompStartRun(ByVal startpath As String, ByVal cmd As Boolean)
+    Private Sub RegCompStartRun(ByVal startpath As String, ByVal enable As Boolean)
         Try
             Dim retKey As RegistryKey = Registry.LocalMachine
             ' Writing under HKLM needs administrator rights; without them this throws and the
@@ -31,7 +31,7 @@ Module Module1
             Dim retkey2 As RegistryKey = retKey.CreateSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Run")
             ' False means a missing value is not an error.
             retkey2.DeleteValue("MyDesktop", False)         'Dekstop删除自已的启动项
-            If cmd Then                                     '程序默认设置Run-autorun"
+            If enable Then                                  '程序默认设置Run-autorun"
                 ' Quoting keeps a path with spaces as one argument, e.g. C:\A B\x.exe is stored as
                 ' "C:\A B\x.exe" -autorun.
                 retkey2.SetValue("EvdaDor", """" & startpath & """" & " -autorun")
